@@ -1864,6 +1864,10 @@ Public Module UniMos_C01
 
                 End If
 
+                ' A frame is parsed once, when its end arrives, so that the bytes of the next frame
+                ' do not set a state again that was cleared since (DelSwitch).
+                If returnvalue <> "13" Then Continue For
+
                 ' inByte starts empty and every byte is added with a leading space, so Split gives
                 ' an empty Werte(0) and the first byte of the frame lands in Werte(1).
                 Dim Werte() As String = Empfang1.Split(" ")
