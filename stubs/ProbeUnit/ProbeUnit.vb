@@ -89,10 +89,7 @@ Public Class ProbeUnit
     Public Sub Answer(ByVal command As String)
         Dim frame As New List(Of Byte) From {2, CByte(48 + command.Length + 5), 48}
         frame.AddRange(Text.Encoding.ASCII.GetBytes(command))
-        Dim sum = 13
-        For Each b In frame
-            sum += b
-        Next
+        Dim sum = frame.Sum(Function(b) CInt(b)) + 13
         frame.Add(CByte((256 - sum Mod 256) Mod 256))
         frame.Add(13)
         Console.WriteLine("  answer {0}", command)
@@ -119,12 +116,8 @@ Public Class ProbeUnit
                 If length < 6 Then
                     frame.Clear()
                 ElseIf frame.Count = length Then
-                    Dim sum = 0
-                    For Each b In frame
-                        sum += b
-                    Next
                     ' A frame with a wrong length or checksum is ignored.
-                    If frame(length - 1) = 13 AndAlso sum Mod 256 = 0 Then
+                    If frame(length - 1) = 13 AndAlso frame.Sum(Function(x) CInt(x)) Mod 256 = 0 Then
                         Handle(Text.Encoding.ASCII.GetString(frame.ToArray(), 3, length - 5))
                     End If
                     frame.Clear()
@@ -169,7 +162,7 @@ Public Class ProbeUnit
 
     Private Sub Touch(ByVal current As Integer)
         SyncLock state
-            If current <> generation OrElse Not contactPending Then Return
+            If current <> generation Then Return
             contactPending = False
             touching = True
             Answer("$e")
