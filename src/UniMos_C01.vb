@@ -235,8 +235,6 @@ Public Module UniMos_C01
                             portsuche = False
 
                             get_UsedCom = "no"
-
-                            i = i + 1
                         End If
                     Next
                 End If
@@ -245,13 +243,13 @@ Public Module UniMos_C01
 
                     Exit For
 
-                ElseIf portsuche = False Then
-                    pi = pi + 1
                 End If
             Next
 
-            ' These run whether or not a port was found. On a closed port the write throws and is
-            ' swallowed inside those subs.
+            ' A port that opened but did not answer is not the device, so it is closed. These run
+            ' whether or not a port was found. On a closed port the write throws and is swallowed
+            ' inside those subs.
+            If portsuche = False Then UniMosPort1.Close()
             Call Pump_off()
             Call MoveUp_S()
 
@@ -1849,7 +1847,11 @@ Public Module UniMos_C01
 
         Try
 
-            For i As Integer = 0 To n_bytes 'Anzahl von Zeichen aus Empfangsbuffer lesen
+            For i As Integer = 0 To n_bytes - 1 'Anzahl von Zeichen aus Empfangsbuffer lesen
+
+                ' ReadByte waits for a byte without a timeout, so only bytes that are there are
+                ' read, also after the loop below restarts i.
+                If UniMosPort1.BytesToRead = 0 Then Exit For
 
                 ' ReadByte returns an Integer, which is stored as decimal text in a String. That
                 ' is why the end test compares against "13" rather than against a byte.
@@ -1871,6 +1873,10 @@ Public Module UniMos_C01
                 ' inByte starts empty and every byte is added with a leading space, so Split gives
                 ' an empty Werte(0) and the first byte of the frame lands in Werte(1).
                 Dim Werte() As String = Empfang1.Split(" ")
+
+                ' A piece shorter than a frame, such as the tail of a frame when the port opens
+                ' mid-frame, is skipped, so that the bytes after it are still read.
+                If Werte.Length < 7 Then Continue For
 
                 Wert1 = Convert.ToInt32(Werte(1))
                 Wert2 = Convert.ToInt32(Werte(2))

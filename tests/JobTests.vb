@@ -17,11 +17,11 @@ Public Class JobTests
         WaitFor(Function() unit.Commands().Count >= OpenCommands)
     End Sub
 
-    ' Polls for up to 5 s.
-    Private Shared Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
+    ' Polls for up to 5 s, or the given time.
+    Private Shared Function WaitFor(ByVal condition As Func(Of Boolean), Optional ByVal ms As Integer = 5000) As Boolean
         Dim watch = Diagnostics.Stopwatch.StartNew()
         Do Until condition()
-            If watch.ElapsedMilliseconds > 5000 Then Return False
+            If watch.ElapsedMilliseconds > ms Then Return False
             Threading.Thread.Sleep(10)
         Loop
         Return True
@@ -174,6 +174,20 @@ Public Class JobTests
         move = False
         UniMosMoveUp_L()
         Assert.True(WaitFor(Function() move))
+    End Sub
+
+    <Fact>
+    Public Sub RepliesAreReadAsTheyArriveWithoutWaitingForMore()
+        Connect()
+        Threading.Thread.Sleep(300)
+        ' Right after a pump report the next one is a second away.
+        get_pump = ""
+        Assert.True(WaitFor(Function() get_pump <> ""))
+        ' A receive event with nothing left to read returns at once.
+        Assert.True(Task.Run(Sub() UniMosPort1_DataReceived(UniMosPort1, Nothing)).Wait(300))
+        ' The tail of a frame, as when the port opens mid-frame, then $e: $e is taken at once.
+        unit.Send({101, 2, 13, 2, 54, 48, 36, 101, 2, 13})
+        Assert.True(WaitFor(Function() UniMos_GetSwitch() = "e", 500))
     End Sub
 
 End Class
