@@ -1,6 +1,6 @@
 Imports System.Runtime.InteropServices
 Imports System.ComponentModel
-Module SurroundingClass
+Module Standby
     Private Const ES_SYSTEM_REQUIRED = &H1
     Private Const ES_DISPLAY_REQUIRED = &H2
     Private Const ES_USER_PRESENT = &H4
@@ -21,8 +21,8 @@ Module SurroundingClass
         ' A zero result means failure, but the code throws only if Windows reports a nonzero error
         ' code.
         If res = 0 Then
-            Dim wi32ex As Integer = Marshal.GetLastWin32Error()
-            If wi32ex <> 0 Then Throw New Win32Exception(wi32ex)
+            Dim win32Error As Integer = Marshal.GetLastWin32Error()
+            If win32Error <> 0 Then Throw New Win32Exception(win32Error)
         End If
     End Sub
 
