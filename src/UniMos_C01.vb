@@ -123,9 +123,9 @@ Public Module UniMos_C01
             UniMosPort1.PortName = "COM" & ComUniMos
             UniMosPort1.BaudRate = 38400
             UniMosPort1.DataBits = 8
-            UniMosPort1.Parity = 0 ' = none
-            UniMosPort1.StopBits = 1 '1 Bit Stopp
-            UniMosPort1.Handshake = 0 ' = none
+            UniMosPort1.Parity = Parity.None
+            UniMosPort1.StopBits = StopBits.One
+            UniMosPort1.Handshake = Handshake.None
             UniMosPort1.Encoding = System.Text.Encoding.Default
 
             UniMosPort1.Open()
@@ -207,9 +207,9 @@ Public Module UniMos_C01
                     UniMosPort1.PortName = "COM" & com_suche
                     UniMosPort1.BaudRate = 38400
                     UniMosPort1.DataBits = 8
-                    UniMosPort1.Parity = 0 ' = none
-                    UniMosPort1.StopBits = 1 '1 Bit Stopp
-                    UniMosPort1.Handshake = 0 ' = none
+                    UniMosPort1.Parity = Parity.None
+                    UniMosPort1.StopBits = StopBits.One
+                    UniMosPort1.Handshake = Handshake.None
                     UniMosPort1.Encoding = System.Text.Encoding.Default
                     UniMosPort1.Open()
                 Catch
